@@ -199,55 +199,55 @@ Public Class GarroTix
             End If
             StoreNode = StoreXML.SelectSingleNode("//StoreDetails/Store")
             ErrChk = 7
-            If StoreNode.Attributes.Item("Address1").Value <> "" Then
-                addCust.Append(StoreNode.Attributes.Item("Address1").Value)
+            If StoreNode.Attributes.ItemOf("Address1").Value <> "" Then
+                addCust.Append(StoreNode.Attributes.ItemOf("Address1").Value)
             End If
 
             ' Line breaks are added even for empty address lines, so the header keeps a fixed
             ' number of lines.
             addCust.Append(vbCrLf)
-            If StoreNode.Attributes.Item("Address2").Value <> "" Then
-                addCust.Append(StoreNode.Attributes.Item("Address2").Value)
+            If StoreNode.Attributes.ItemOf("Address2").Value <> "" Then
+                addCust.Append(StoreNode.Attributes.ItemOf("Address2").Value)
             End If
             addCust.Append(vbCrLf)
 
-            If StoreNode.Attributes.Item("Address3").Value <> "" Then
-                addCust.Append(StoreNode.Attributes.Item("Address3").Value)
+            If StoreNode.Attributes.ItemOf("Address3").Value <> "" Then
+                addCust.Append(StoreNode.Attributes.ItemOf("Address3").Value)
             End If
             ' City is compared as a number. The lowercased city name is appended directly after
             ' Address3 with no separator, and the pincode follows it after a "-".
-            If StoreNode.Attributes.Item("City").Value <> 0 Then
-                addCust.Append(LCase(StoreNode.Attributes.Item("CityName").Value))
+            If StoreNode.Attributes.ItemOf("City").Value <> 0 Then
+                addCust.Append(LCase(StoreNode.Attributes.ItemOf("CityName").Value))
             End If
-            If StoreNode.Attributes.Item("Pincode").Value <> "" Then
-                addCust.Append("-" & StoreNode.Attributes.Item("Pincode").Value)
+            If StoreNode.Attributes.ItemOf("Pincode").Value <> "" Then
+                addCust.Append("-" & StoreNode.Attributes.ItemOf("Pincode").Value)
             End If
 
             addCust.Append(vbCrLf)
-            If StoreNode.Attributes.Item("LandLine").Value <> "" Then
-                addCust.Append("Phone : " & StoreNode.Attributes.Item("LandLine").Value)
+            If StoreNode.Attributes.ItemOf("LandLine").Value <> "" Then
+                addCust.Append("Phone : " & StoreNode.Attributes.ItemOf("LandLine").Value)
             End If
             rptPrint.lblHeader.Text = addCust.ToString
             ' Falls back to the client name when the store has no brand name.
-            If StoreNode.Attributes.Item("StoreBrandName").Value <> "" Then
-                rptPrint.lblsup.Text = StoreNode.Attributes.Item("StoreBrandName").Value
+            If StoreNode.Attributes.ItemOf("StoreBrandName").Value <> "" Then
+                rptPrint.lblsup.Text = StoreNode.Attributes.ItemOf("StoreBrandName").Value
             Else
                 rptPrint.lblsup.Text = Setup.GetClientName(Con)
             End If
 
             ErrChk = 8
 
-            If StoreNode.Attributes.Item("DLNumber").Value <> "" Then
-                rptPrint.lblStoreDLNumber.Text = "DL No    " & StoreNode.Attributes.Item("DLNumber").Value
+            If StoreNode.Attributes.ItemOf("DLNumber").Value <> "" Then
+                rptPrint.lblStoreDLNumber.Text = "DL No    " & StoreNode.Attributes.ItemOf("DLNumber").Value
             Else : rptPrint.lblStoreDLNumber.Text = ""
             End If
 
-            If StoreNode.Attributes.Item("TINNumber").Value <> "" Then
-                rptPrint.lblStoreTIN.Text = "TIN No  " & StoreNode.Attributes.Item("TINNumber").Value
+            If StoreNode.Attributes.ItemOf("TINNumber").Value <> "" Then
+                rptPrint.lblStoreTIN.Text = "TIN No  " & StoreNode.Attributes.ItemOf("TINNumber").Value
             Else : rptPrint.lblStoreTIN.Text = ""
             End If
-            If StoreNode.Attributes.Item("CSTNumber").Value <> "" Then
-                rptPrint.lblStoreCst.Text = "CST No  " & StoreNode.Attributes.Item("CSTNumber").Value
+            If StoreNode.Attributes.ItemOf("CSTNumber").Value <> "" Then
+                rptPrint.lblStoreCst.Text = "CST No  " & StoreNode.Attributes.ItemOf("CSTNumber").Value
             Else : rptPrint.lblStoreCst.Text = ""
             End If
 
@@ -262,48 +262,48 @@ Public Class GarroTix
             End If
             SupplierNode = SupplierXML.SelectSingleNode("//SupplierDetails/Supplier")
 
-            rptPrint.lblSupplier.Text = SupplierNode.Attributes.Item("SupplierName").Value
-            If SupplierNode.Attributes.Item("SPAddress1").Value <> String.Empty Then
-                rptPrint.lblSupAddress1.Text = SupplierNode.Attributes.Item("SPAddress1").Value
+            rptPrint.lblSupplier.Text = SupplierNode.Attributes.ItemOf("SupplierName").Value
+            If SupplierNode.Attributes.ItemOf("SPAddress1").Value <> String.Empty Then
+                rptPrint.lblSupAddress1.Text = SupplierNode.Attributes.ItemOf("SPAddress1").Value
             Else
                 rptPrint.lblSupAddress1.Text = ""
             End If
             ErrChk = 10
-            If SupplierNode.Attributes.Item("SPAddress2").Value <> String.Empty Then
-                rptPrint.lblSupAddress2.Text = SupplierNode.Attributes.Item("SPAddress2").Value
+            If SupplierNode.Attributes.ItemOf("SPAddress2").Value <> String.Empty Then
+                rptPrint.lblSupAddress2.Text = SupplierNode.Attributes.ItemOf("SPAddress2").Value
             Else
                 rptPrint.lblSupAddress2.Text = ""
             End If
-            If SupplierNode.Attributes.Item("SPAddress3").Value <> String.Empty Then
-                rptPrint.lblSupAddress3.Text = " " & SupplierNode.Attributes.Item("SPAddress3").Value
+            If SupplierNode.Attributes.ItemOf("SPAddress3").Value <> String.Empty Then
+                rptPrint.lblSupAddress3.Text = " " & SupplierNode.Attributes.ItemOf("SPAddress3").Value
             Else
                 rptPrint.lblSupAddress3.Text = ""
             End If
-            rptPrint.lblSupCode.Text = " Supp Code  " & SupplierNode.Attributes.Item("SupplierCode").Value
+            rptPrint.lblSupCode.Text = " Supp Code  " & SupplierNode.Attributes.ItemOf("SupplierCode").Value
 
-            If SupplierNode.Attributes.Item("TDCSTNumber").Value <> "" Then
-                rptPrint.lblSupCst.Text = " CST No       " & SupplierNode.Attributes.Item("TDCSTNumber").Value
+            If SupplierNode.Attributes.ItemOf("TDCSTNumber").Value <> "" Then
+                rptPrint.lblSupCst.Text = " CST No       " & SupplierNode.Attributes.ItemOf("TDCSTNumber").Value
             Else
                 rptPrint.lblSupCst.Text = ""
             End If
-            If SupplierNode.Attributes.Item("TDTINNumber").Value <> "" Then
-                rptPrint.lblSupTin.Text = " TIN No       " & SupplierNode.Attributes.Item("TDTINNumber").Value
+            If SupplierNode.Attributes.ItemOf("TDTINNumber").Value <> "" Then
+                rptPrint.lblSupTin.Text = " TIN No       " & SupplierNode.Attributes.ItemOf("TDTINNumber").Value
             Else
                 rptPrint.lblSupTin.Text = ""
             End If
-            If SupplierNode.Attributes.Item("TDDLNumber").Value <> "" Then
-                rptPrint.lblSupDL.Text = " DL.No         " & SupplierNode.Attributes.Item("TDDLNumber").Value
+            If SupplierNode.Attributes.ItemOf("TDDLNumber").Value <> "" Then
+                rptPrint.lblSupDL.Text = " DL.No         " & SupplierNode.Attributes.ItemOf("TDDLNumber").Value
             Else
                 rptPrint.lblSupDL.Text = ""
             End If
             ErrChk = 11
             ' The landline is preferred; the mobile number is used only when the landline is
             ' empty.
-            If SupplierNode.Attributes.Item("SPLandLine").Value <> "" Then
-                rptPrint.lblSupPhoneNo.Text = " Phone No   " & SupplierNode.Attributes.Item("SPLandLine").Value
+            If SupplierNode.Attributes.ItemOf("SPLandLine").Value <> "" Then
+                rptPrint.lblSupPhoneNo.Text = " Phone No   " & SupplierNode.Attributes.ItemOf("SPLandLine").Value
             Else
-                If SupplierNode.Attributes.Item("SPMobile").Value <> "" Then
-                    rptPrint.lblSupPhoneNo.Text = " Phone No   " & SupplierNode.Attributes.Item("SPMobile").Value
+                If SupplierNode.Attributes.ItemOf("SPMobile").Value <> "" Then
+                    rptPrint.lblSupPhoneNo.Text = " Phone No   " & SupplierNode.Attributes.ItemOf("SPMobile").Value
                 Else
                     rptPrint.lblSupPhoneNo.Text = ""
 
@@ -314,6 +314,7 @@ Public Class GarroTix
             grandtot = Val(InvtransDS.Tables(0).Rows(0).Item("NetAmount")) + Val(InvtransDS.Tables(0).Rows(0).Item("OtherDebits")) - Val(InvtransDS.Tables(0).Rows(0).Item("InvoiceAmount")) - Val(InvtransDS.Tables(0).Rows(0).Item("OtherCredits"))
             rptPrint.cellInvAmt.Text = InvtransDS.Tables(0).Rows(0).Item("InvoiceAmount")
             rptPrint.cellGRNAmt.Text = InvtransDS.Tables(0).Rows(0).Item("NetAmount")
+            PrecisionText = Helper.GetPrecision4FormatFnc(PrecisionValue)
             rptPrint.cellDiffAmt.Text = Format(grandtot, PrecisionText)
             rptPrint.cellUser.Text = " " & InvtransDS.Tables(0).Rows(0).Item("UserName")
             ' Zero or negative credits and debits print as blank cells.
@@ -384,7 +385,6 @@ Public Class GarroTix
             rptPrint.cellTotQty.Text = InvtransDS.Tables(0).Rows(0).Item("TotalQuantity")
             rptPrint.CellTotAmt.Text = InvtransDS.Tables(0).Rows(0).Item("GrossAmount")
             ErrChk = 16
-            PrecisionText = Helper.GetPrecision4FormatFnc(PrecisionValue)
             Summary = New DevExpress.XtraReports.UI.XRSummary
             Summary.Func = DevExpress.XtraReports.UI.SummaryFunc.Sum
             Summary.Running = DevExpress.XtraReports.UI.SummaryRunning.Group
