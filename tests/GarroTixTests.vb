@@ -42,6 +42,13 @@ Public Class GarroTixTests
     End Sub
 
     <Fact>
+    Public Sub PrintsMoreTimesInOneProgramThanThePoolHoldsConnections()
+        For Count = 1 To 101
+            Assert.Equal("Goods Received Note", Print(1, "GR", 1).xrLabel2.Text)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AppendsCopyToTheTitleOfACopy()
         Assert.Equal("Goods Received NoteCopy", Print(1, "GR", 1, "InvoiceCopy").xrLabel2.Text)
     End Sub

@@ -72,8 +72,19 @@ Namespace Shopaid.Data4Sql
 
     Public Class Helper
 
-        ''' <summary>A new connection to the database that SHOPAID_CONNECTION names, by default the local shopaid.</summary>
+        Private Shared Connection As DbConnection
+
+        ''' <summary>
+        ''' The program's one connection, which its callers share as the host's: the first that finds it closed opens it,
+        ''' and it stays open.
+        ''' </summary>
         Public Shared Function GetConnection() As DbConnection
+            If Connection Is Nothing Then Connection = NewConnection()
+            Return Connection
+        End Function
+
+        ''' <summary>A new connection to the database that SHOPAID_CONNECTION names, by default the local shopaid.</summary>
+        Private Shared Function NewConnection() As DbConnection
             Return New NpgsqlConnection(If(Environment.GetEnvironmentVariable("SHOPAID_CONNECTION"),
                                            "Host=localhost;Database=shopaid;Username=postgres;Password=postgres"))
         End Function
@@ -88,7 +99,7 @@ Namespace Shopaid.Data4Sql
 
         ''' <summary>The text that the stored procedure returns for the one parameter, on a connection of its own.</summary>
         Public Shared Function GetResult4StoredProcedure(ProcedureName As String, Param As Object) As String
-            Using Con = GetConnection()
+            Using Con = NewConnection()
                 Con.Open()
                 Dim Query = Command(Con, ProcedureName)
                 Query.CommandType = CommandType.StoredProcedure
@@ -105,7 +116,7 @@ Namespace Shopaid.Data4Sql
         ''' <summary>The Format pattern for the precision given, or for the setup's where none is given.</summary>
         Public Shared Function GetPrecision4FormatFnc(Precision As String) As String
             If Precision = "" Then
-                Using Con = GetConnection()
+                Using Con = NewConnection()
                     Con.Open()
                     Precision = Command(Con, "SELECT Decimals FROM Setup").ExecuteScalar()
                 End Using
