@@ -101,12 +101,12 @@ Public Class GarroTix
                 Try
                     ' Apostrophes in the series are doubled because the value is embedded in a
                     ' quoted filter string.
-                    TransID = CType(New IndentInfo("GRNDate='" & Print_TransactionDate & "' And GRNSeries='" & Replace(Print_TransactionSeries, "'", "''") & "' And GRNNumber=" & Print_TransactionNumber & " And StoreCode=" & Print_StoreCode & "", Con), GenericIndentInfo).TransID
+                    TransID = New IndentInfo("GRNDate='" & Print_TransactionDate & "' And GRNSeries='" & Replace(Print_TransactionSeries, "'", "''") & "' And GRNNumber=" & Print_TransactionNumber & " And StoreCode=" & Print_StoreCode & "", Con).TransID
                 Catch ex As IndentInfoNotFoundException
                 End Try
             Else
                 Try
-                    TransID = CType(New PendingGRNHeader("GRNDate='" & Print_TransactionDate & "' And GRNSeries='" & Replace(Print_TransactionSeries, "'", "''") & "' And GRNNumber=" & Print_TransactionNumber & " And StoreCode=" & Print_StoreCode & "", Con), GenericPendingGRNHeader).TransID
+                    TransID = New PendingGRNHeader("GRNDate='" & Print_TransactionDate & "' And GRNSeries='" & Replace(Print_TransactionSeries, "'", "''") & "' And GRNNumber=" & Print_TransactionNumber & " And StoreCode=" & Print_StoreCode & "", Con).TransID
                 Catch ex As PendingGRNHeaderNotFoundException
                 End Try
             End If

@@ -34,23 +34,11 @@ Namespace Shopaid.Exceptions
 
 End Namespace
 
-Namespace Shopaid
-
-    Public Class GenericIndentInfo
-        Public Property TransID As Integer
-    End Class
-
-    Public Class GenericPendingGRNHeader
-        Public Property TransID As Integer
-    End Class
-
-End Namespace
-
 Namespace Shopaid.Data4Sql
 
     ''' <summary>The GRN or purchase return header that the filter, a WHERE clause, selects.</summary>
     Public Class IndentInfo
-        Inherits GenericIndentInfo
+        Public Property TransID As Integer
 
         Public Sub New(Filter As String, Con As DbConnection)
             Dim Found = Helper.Command(Con, "SELECT TransID FROM GRNHeader WHERE " & Filter).ExecuteScalar()
@@ -61,7 +49,7 @@ Namespace Shopaid.Data4Sql
 
     ''' <summary>The pending (temporary) GRN header that the filter, a WHERE clause, selects.</summary>
     Public Class PendingGRNHeader
-        Inherits GenericPendingGRNHeader
+        Public Property TransID As Integer
 
         Public Sub New(Filter As String, Con As DbConnection)
             Dim Found = Helper.Command(Con, "SELECT TransID FROM PendingGRNHeader WHERE " & Filter).ExecuteScalar()
