@@ -55,7 +55,6 @@ Public Class GarroTix
         Dim objPurRtn As Object
         Dim rptPrint As RGarroTix
         Dim hash As Hashtable
-        Dim InvNum As String
         Dim sdt As String
         Dim ErrChk As String
         Try
@@ -77,7 +76,6 @@ Public Class GarroTix
             hash.Add("gNumber", Print_TransactionNumber)
             hash.Add("SCode", Print_StoreCode)
 
-            InvNum = Print_TransactionSeries & Print_TransactionNumber
             ErrChk = 3
             ' Temporary GRNs read their header and details through the temp helpers; both kinds
             ' use the same hash keys.
