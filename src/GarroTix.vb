@@ -431,7 +431,7 @@ Public Class GarroTix
             ErrChk = 19
             Dim FontStr As String = "Tahoma"
             Dim FontSize As Integer = 8
-            Dim FontWidth As Font = New Font(FontStr, FontSize, FontStyle.Regular)
+            Dim TaxRowFont As Font = New Font(FontStr, FontSize, FontStyle.Regular)
             ' The first rate fills the fixed cells of the designed table. Each further rate gets a
             ' new row whose cell widths 208+267+158+134 add up to the row width of 767, in the
             ' order rate, gross, tax, total. With no product lines the fixed cells keep their
@@ -451,7 +451,7 @@ Public Class GarroTix
                     rptPrint.CellPValue1.Text = Format(Val(drInvTaxes.Item("GrossAmount")), PrecisionText)
                 Else
                     Dim tRow As New XRTableRow
-                    tRow.Font = FontWidth
+                    tRow.Font = TaxRowFont
                     tRow.Height = 25
                     tRow.Width = 767
                     Dim tempcell As New XRTableCell
@@ -460,12 +460,12 @@ Public Class GarroTix
                     tempcell.TextAlignment = DevExpress.XtraPrinting.TextAlignment.MiddleRight
                     tempcell.Borders = DevExpress.XtraPrinting.BorderSide.Left Or DevExpress.XtraPrinting.BorderSide.Right Or DevExpress.XtraPrinting.BorderSide.Bottom
                     tempcell.BorderColor = Color.Black
-                    tempcell.Font = FontWidth
+                    tempcell.Font = TaxRowFont
                     tRow.Cells.Add(tempcell)
 
                     tempcell = New XRTableCell
                     tempcell.Width = 267
-                    tempcell.Font = FontWidth
+                    tempcell.Font = TaxRowFont
                     tempcell.BorderColor = Color.Black
                     tempcell.Text = Format(Val(drInvTaxes.Item("GrossAmount")), PrecisionText)
                     tempcell.TextAlignment = DevExpress.XtraPrinting.TextAlignment.MiddleRight
@@ -474,7 +474,7 @@ Public Class GarroTix
 
                     tempcell = New XRTableCell
                     tempcell.Width = 158
-                    tempcell.Font = FontWidth
+                    tempcell.Font = TaxRowFont
                     tempcell.BorderColor = Color.Black
                     tempcell.Text = Format(Val(drInvTaxes.Item("TaxAmt")), PrecisionText)
                     tempcell.Borders = DevExpress.XtraPrinting.BorderSide.Right Or DevExpress.XtraPrinting.BorderSide.Bottom
@@ -483,7 +483,7 @@ Public Class GarroTix
 
                     tempcell = New XRTableCell
                     tempcell.Width = 134
-                    tempcell.Font = FontWidth
+                    tempcell.Font = TaxRowFont
                     tempcell.BorderColor = Color.Black
                     tempcell.TextAlignment = DevExpress.XtraPrinting.TextAlignment.MiddleRight
                     tempcell.Text = Format(Val(drInvTaxes.Item("TotalAmount")), PrecisionText)
