@@ -46,7 +46,7 @@ Public Class GarroTix
         Dim InvoiceCopyDetails As String
         Dim InvDetailDS As DataSet
         Dim grandtot As Double = 0
-        Dim DcGrnProducts(1) As DataColumn
+        Dim DcTaxKey(1) As DataColumn
         Dim drInvTaxes As DataRow
         Dim InvtransDS As DataSet
         Dim ind As Integer
@@ -395,9 +395,9 @@ Public Class GarroTix
             TaxGrpTbl.Columns.Add(New DataColumn("TotalAmount", System.Type.GetType("System.Decimal")))
 
             ' The key covers only TaxDesc, so Rows.Find looks groups up by rate text alone.
-            DcGrnProducts(0) = TaxGrpTbl.Columns("TaxDesc")
+            DcTaxKey(0) = TaxGrpTbl.Columns("TaxDesc")
 
-            TaxGrpTbl.PrimaryKey = DcGrnProducts
+            TaxGrpTbl.PrimaryKey = DcTaxKey
             ' This precision is used for the grouped totals, separate from PrecisionText, which
             ' formats the printed amounts.
             Dim Precision As String = Helper.GetPrecision4Trans()
